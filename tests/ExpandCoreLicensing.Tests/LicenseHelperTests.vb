@@ -35,8 +35,9 @@ Public Class LicenseHelperTests
             Assert.Equal("Acme Ltd", LicenseHelper.GetLicense(filename).Company)
 
             File.WriteAllBytes(filename, Convert.FromBase64String(issued.AsBase64()))
-            Assert.Equal(BmsLicenseStatus.Licensed, LicenseHelper.GetLicense(filename).Status)
-            Assert.Equal("SITE-7", LicenseHelper.GetLicense(filename).DbId)
+            Dim fromXml As BmsLicense = LicenseHelper.GetLicense(filename)
+            Assert.Equal(BmsLicenseStatus.Licensed, fromXml.Status)
+            Assert.Equal("SITE-7", fromXml.DbId)
         Finally
             File.Delete(filename)
         End Try
