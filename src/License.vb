@@ -51,14 +51,12 @@ Public Class License
     End Sub
 
     Public Function AsBase64() As String
-#Region "  AsBase64  "
         Using ms As New MemoryStream()
             Dim serializer As New XmlSerializer(GetType(License))
             serializer.Serialize(ms, Me)
             ms.Seek(0, SeekOrigin.Begin)
             Return ToBase64(ms.ToArray)
         End Using
-#End Region
     End Function
 
 #Region "Private members: "

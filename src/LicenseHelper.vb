@@ -85,11 +85,7 @@ Public Class LicenseHelper
     End Function
 
     Public Shared Function CreateLicense(ProjectData As String, HardwareID As String, Company As String, SiteCode As String, ExpiryDate As Nullable(Of Date), MaintExpiryDate As Nullable(Of Date), IsTrial As Boolean, Modules As BmsModuleCollection, LoginSeats As Integer, TechSeats As Integer, SaleSeats As Integer) As String
-#Region "  CreateLicense[message]  "
-
         Return CreateLicenseObject(ProjectData, HardwareID, Company, SiteCode, ExpiryDate, MaintExpiryDate, IsTrial, Modules, LoginSeats, TechSeats, SaleSeats).AsBase64()
-
-#End Region
     End Function
     Public Shared Function CreateLicenseObject(ProjectData As String, HardwareID As String, Company As String, SiteCode As String, ExpiryDate As Nullable(Of Date), MaintExpiryDate As Nullable(Of Date), IsTrial As Boolean, Modules As BmsModuleCollection, LoginSeats As Integer, TechSeats As Integer, SaleSeats As Integer) As License
         Return New License() With {.HardwareID = HardwareID, .IsTrial = IsTrial, .Company = Company, .DbId = SiteCode, .Expiry = If(ExpiryDate.HasValue, ExpiryDate.Value.ToString("yyyy-MM-dd"), ""), .MaintExpiry = If(MaintExpiryDate.HasValue, MaintExpiryDate.Value.ToString("yyyy-MM-dd"), ""), .Modules = If(Modules IsNot Nothing, Modules.ToString, ""), .LoginSeats = LoginSeats.ToString, .TechSeats = TechSeats.ToString, .SaleSeats = SaleSeats.ToString}
