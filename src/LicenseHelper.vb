@@ -38,11 +38,11 @@ Public Class LicenseHelper
     End Function
 
 
-    Public Shared Function GetLicense(fBmsLicense As License) As BmsLicense
+    Public Shared Function GetLicense(LicenseObject As License) As BmsLicense
         Dim result As New BmsLicense()
         With result
 
-            If Not fBmsLicense.IsValid Then
+            If Not LicenseObject.IsValid Then
                 .SetStatus(BmsLicenseStatus.InvalidSignature)
             Else
                 .SetStatus(BmsLicenseStatus.Licensed)
@@ -50,35 +50,35 @@ Public Class LicenseHelper
 
             .SetExpiryDate(Nothing)
             Dim expiryDate As Date
-            If Date.TryParse(fBmsLicense.Expiry, expiryDate) Then
+            If Date.TryParse(LicenseObject.Expiry, expiryDate) Then
                 .SetExpiryDate(expiryDate)
 
             End If
             .SetMaintExpiryDate(Nothing)
             Dim maintExpiryDate As Date
-            If Date.TryParse(fBmsLicense.MaintExpiry, maintExpiryDate) Then
+            If Date.TryParse(LicenseObject.MaintExpiry, maintExpiryDate) Then
                 .SetMaintExpiryDate(maintExpiryDate)
             End If
-            .SetModules(New BmsModuleCollection(fBmsLicense.Modules.ToString()))
+            .SetModules(New BmsModuleCollection(LicenseObject.Modules.ToString()))
 
             Dim iLoginSeats As Integer
-            If Integer.TryParse(fBmsLicense.LoginSeats.ToString, iLoginSeats) Then
+            If Integer.TryParse(LicenseObject.LoginSeats.ToString, iLoginSeats) Then
                 .SetLoginSeats(iLoginSeats)
             End If
 
             Dim iTechSeats As Integer
-            If Integer.TryParse(fBmsLicense.TechSeats.ToString, iTechSeats) Then
+            If Integer.TryParse(LicenseObject.TechSeats.ToString, iTechSeats) Then
                 .SetTechSeats(iTechSeats)
             End If
 
             Dim iSaleSeats As Integer
-            If Integer.TryParse(fBmsLicense.SaleSeats.ToString, iSaleSeats) Then
+            If Integer.TryParse(LicenseObject.SaleSeats.ToString, iSaleSeats) Then
                 .SetSaleSeats(iSaleSeats)
             End If
 
-            .SetDbId(fBmsLicense.DbId)
+            .SetDbId(LicenseObject.DbId)
             .SetCompany("")
-            .SetCompany(fBmsLicense.Company)
+            .SetCompany(LicenseObject.Company)
 
         End With
         Return result
