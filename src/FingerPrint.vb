@@ -22,17 +22,16 @@ Public Class FingerPrint
         Dim s As String = String.Empty
         For i As Integer = 0 To bt.Length - 1
             Dim b As Byte = bt(i)
-            Dim n As Integer, n1 As Integer, n2 As Integer
-            n = CInt(b)
-            n1 = n And 15
-            n2 = (n >> 4) And 15
+            Dim n1 As Integer, n2 As Integer
+            n1 = b And 15
+            n2 = (b >> 4) And 15
             If n2 > 9 Then
-                s += ChrW((n2 - 10) + AscW("A")).ToString()
+                s += ChrW((n2 - 10) + AscW("A"))
             Else
                 s += n2.ToString()
             End If
             If n1 > 9 Then
-                s += ChrW((n1 - 10) + AscW("A")).ToString()
+                s += ChrW((n1 - 10) + AscW("A"))
             Else
                 s += n1.ToString()
             End If

@@ -19,9 +19,7 @@ Public Class License
         Using sr As New StreamReader(base64stream)
             Dim strbase64 As String = sr.ReadToEnd()
             Try
-                Dim DecodedFromBase64() As Byte = Nothing
-
-                DecodedFromBase64 = If(strbase64.StartsWith("<?"), System.Text.Encoding.UTF8.GetBytes(strbase64), Convert.FromBase64String(strbase64))
+                Dim DecodedFromBase64() As Byte = If(strbase64.StartsWith("<?"), System.Text.Encoding.UTF8.GetBytes(strbase64), Convert.FromBase64String(strbase64))
 
                 Using ms As New MemoryStream(DecodedFromBase64)
                     ms.Seek(0, SeekOrigin.Begin)
